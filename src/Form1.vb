@@ -107,7 +107,7 @@ Partial Public Class Form1
         'Lista di stringhe che conterrà i parametri per Invio SMTP
         Dim MailParam As New List(Of String)
         'Tipo Client di posta
-        Dim MailClientTipo As FunzioniComuni.FunzioniComuni.MailClientType = FunzioniComuni.FunzioniComuni.MailClientType.NonIdentificato
+        Dim MailClientTipo As FunzioniComuni.FunzioniComuni.MailClientType = FunzioniComuni.FunzioniComuni.MailClientType.None
 
         'Formato: anno, mese e giorno senza separatori
         Dim prefissoFile As String = Now.Year.ToString() & Now.Month.ToString() & Now.Day.ToString()
@@ -152,7 +152,7 @@ Partial Public Class Form1
                         For Each indirizzo As String In elencoMailTo
                             If indirizzo.Trim() <> "" Then
                                 'Sostituisce il Dominio alla mail
-                                MailTo += commonFunc.CambiaDominioEmail(indirizzo, FileEmailIni)
+                                MailTo += commonFunc.CambiaDominioEmail(indirizzo, FileEmailIni) + "; "
                             End If
                         Next
 
@@ -170,9 +170,8 @@ Partial Public Class Form1
                         Mailoggetto = comando.Substring(6).Trim()
                     Case "@CORP"
 
-                        ' inizioTesto is never reset, not even at @EOM_. Once a template has
-                        ' been loaded, every later @CORP line in the file is ignored, for this
-                        ' message and all the following ones.
+                        ' Once a template has been loaded, every later @CORP line of this
+                        ' message is ignored. @EOM_ resets inizioTesto.
                         If Not inizioTesto Then
 
                             If Not varSendmailIniPres Then
@@ -327,9 +326,7 @@ Partial Public Class Form1
                         End If
 
                     Case "@NOME"
-                        ' The value is read from index 7, one position later than the other
-                        ' tags.
-                        NomeCliente = comando.Substring(7).Trim()
+                        NomeCliente = comando.Substring(6).Trim()
                     Case "@FILE"
                         ' An empty value adds no attachment.
                         If Not String.IsNullOrEmpty(comando.Substring(6).Trim()) Then
@@ -392,7 +389,7 @@ Partial Public Class Form1
                         If send = "si" Then 'Invio SMTP
 
                             'Imposta il tipo di client di posta
-                            MailClientTipo = FunzioniComuni.FunzioniComuni.MailClientType.InvioSMTP
+                            MailClientTipo = FunzioniComuni.FunzioniComuni.MailClientType.SMTP
 
                             If Not String.IsNullOrEmpty(cc_smtp) Then
 
@@ -428,7 +425,7 @@ Partial Public Class Form1
                         ' SMTP, and ScriviLogDegliErrori skips them.
                         ReDim infoInvio(9)
                         infoInvio(0) = ""
-                        If MailClientTipo = FunzioniComuni.FunzioniComuni.MailClientType.InvioSMTP Then
+                        If MailClientTipo = FunzioniComuni.FunzioniComuni.MailClientType.SMTP Then
                             infoInvio(1) = "From: " & from
                             infoInvio(2) = "Server Smtp: " & smtp
                             infoInvio(3) = "User: " & replyTo
@@ -439,7 +436,7 @@ Partial Public Class Form1
                         infoInvio(5) = "A: " & MailTo
                         infoInvio(6) = "CC: " & Mailcc
 
-                        If MailClientTipo = FunzioniComuni.FunzioniComuni.MailClientType.InvioSMTP Then
+                        If MailClientTipo = FunzioniComuni.FunzioniComuni.MailClientType.SMTP Then
                             'Mail cc dell'smtp 
                             infoInvio(7) = "CC_smtp: " & cc_smtp
                         End If
@@ -472,12 +469,13 @@ Partial Public Class Form1
 
                         'Ripulisce i dati della mail
                         MailTo = ""
-                        ' Only recipients, subject, body and attachments are reset per
-                        ' message. send, smtp, from, cc_smtp, replyTo and andata carry over to
-                        ' the next @EOM_.
+                        ' Only recipients, subject, body, template and attachments are reset
+                        ' per message. send, smtp, from, cc_smtp, replyTo and andata carry over
+                        ' to the next @EOM_.
                         Mailcc = ""
                         Mailoggetto = ""
                         MailTesto = ""
+                        inizioTesto = False
 
                         allegati.Clear()
 
@@ -587,11 +585,11 @@ Partial Public Class Form1
                                 ByVal param As List(Of String),
                                 Optional ByVal regKey As String = "") As SendMail.APostino
 
-        ' Sets the field mail as well as returning it. In the Outlook and NonIdentificato
+        ' Sets the field mail as well as returning it. In the MsOutlook and None
         ' cases the process ends instead.
         Select Case tipo
 
-            Case FunzioniComuni.FunzioniComuni.MailClientType.Outlook
+            Case FunzioniComuni.FunzioniComuni.MailClientType.MsOutlook
 
                 Dim esito As Boolean
 
@@ -626,18 +624,18 @@ Partial Public Class Form1
 
                 End If
 
-            Case FunzioniComuni.FunzioniComuni.MailClientType.ExpressMail, FunzioniComuni.FunzioniComuni.MailClientType.WindowsMail
+            Case FunzioniComuni.FunzioniComuni.MailClientType.Express, FunzioniComuni.FunzioniComuni.MailClientType.WindowsMail, FunzioniComuni.FunzioniComuni.MailClientType.WindowsLiveMail
 
                 Dim esito As Boolean
 
                 mail = New SendMail.Express(msgMostra, esito)
                 ' Express is the only client that also receives the command file name.
                 mail.nomeFile = nomeFile
-            Case FunzioniComuni.FunzioniComuni.MailClientType.InvioSMTP
+            Case FunzioniComuni.FunzioniComuni.MailClientType.SMTP
 
                 mail = New SendMail.InvioSMTP(param(0), param(1), param(2), param(3))
 
-            Case FunzioniComuni.FunzioniComuni.MailClientType.NonIdentificato
+            Case FunzioniComuni.FunzioniComuni.MailClientType.None
                 MessageBox.Show("Non è stato individuato il client di posta predefinito." & vbCrLf & vbCrLf & _
                                 "Client di posta supportati:" & vbCrLf & "Microsoft Outlook" & vbCrLf & _
                                 "Thundebird" & vbCrLf & "Outlook Express" & vbCrLf & "Windows Live Mail")
@@ -671,9 +669,9 @@ Partial Public Class Form1
             Do While Not ProxyFileStreamIn.EndOfStream
                 st = ProxyFileStreamIn.ReadLine().Trim()
                 If st <> "" Then
-                    If st.Substring(0, 4) = "@FILE" Then
-                        Dim fileNotePoste As New StreamReader(st.Substring(7))
-                        sb.AppendLine("@FILT=" & st.Substring(7))
+                    If st.Substring(0, 5) = "@FILE" Then
+                        Dim fileNotePoste As New StreamReader(st.Substring(6))
+                        sb.AppendLine("@FILT=" & st.Substring(6))
                         While Not fileNotePoste.EndOfStream
                             sb.AppendLine(fileNotePoste.ReadLine())
                         End While

@@ -2,6 +2,7 @@ Imports System.Text.RegularExpressions
 Imports Sendmail.FunzioniComuni
 Imports Microsoft.Win32
 
+Namespace FunzioniComuni
 Public Class FunzioniComuni
 
     Private Declare Auto Function GetPrivateProfileString Lib "kernel32.dll" (ByVal lpApplicationName As String, _
@@ -205,7 +206,7 @@ Public Class FunzioniComuni
     Public Function TrovaNome(ByVal nomeFile As String, Optional ByVal DeleteExt As Boolean = False) As String
 
         Dim info As New IO.FileInfo(nomeFile)
-        If DeleteExt Then Return info.Name Else Return info.Name & "." & info.Extension
+        If DeleteExt Then Return IO.Path.GetFileNameWithoutExtension(info.Name) Else Return info.Name
 
     End Function
 
@@ -240,3 +241,4 @@ Public Class FunzioniComuni
 
 
 End Class
+End Namespace
