@@ -13,6 +13,10 @@ Public Class SendmailTests
     Private ReadOnly stubs As String = Path.GetFullPath(Path.Combine(cartellaProgramma, "..", "..", "..", "..", "stubs", "bin"))
     Private ReadOnly cartella As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Private ReadOnly allegato As String = Path.Combine(cartella, "allegato.txt")
+    ' Two messages for a mail client; the second, after @SHOW=SI, is to be shown instead of sent.
+    Private ReadOnly dueMessaggi As String() = {"@A___=primo@example.com;secondo@example.com", "@CC__=copia@example.com",
+        "@OGGE=Uno", "@CORP=Testo uno", "@FILE=" & allegato, "@EOM_",
+        "@SHOW=SI", "@A___=terzo@example.com", "@OGGE=Due", "@CORP=Testo due", "@EOM_"}
     Private ReadOnly server As Process
 
     Public Sub New()
@@ -189,10 +193,7 @@ Public Class SendmailTests
     <Fact>
     Public Sub OutlookInviaEMostra()
         File.Copy(Path.Combine(stubs, "Outlook.dll"), Path.Combine(cartellaProgramma, "Outlook.dll"))
-        Dim uscita As String = Esegui({"@A___=primo@example.com;secondo@example.com", "@CC__=copia@example.com", "@OGGE=Uno",
-                                       "@CORP=Testo uno", "@FILE=" & allegato, "@EOM_",
-                                       "@SHOW=SI", "@A___=terzo@example.com", "@OGGE=Due", "@CORP=Testo due", "@FILE=" & allegato, "@EOM_"},
-                                      registro:="""C:\Program Files\Microsoft Office\OUTLOOK.EXE"" /m ""%1""")
+        Dim uscita As String = Esegui(dueMessaggi, registro:="""C:\Program Files\Microsoft Office\OUTLOOK.EXE"" /m ""%1""")
 
         Assert.Contains("Outlook Send" & vbLf & "To: primo@example.com; secondo@example.com; " & vbLf & "CC: copia@example.com" & vbLf &
                         "Subject: Uno" & vbLf & "Body: Testo uno" & vbLf & vbLf & "Attachment: " & allegato, uscita.Replace(vbCr, ""))
@@ -201,10 +202,7 @@ Public Class SendmailTests
 
     <Fact>
     Public Sub ThunderbirdApreLaComposizione()
-        Dim uscita As String = Esegui({"@A___=primo@example.com;secondo@example.com", "@CC__=copia@example.com", "@OGGE=Uno",
-                                       "@CORP=Testo uno", "@FILE=" & allegato, "@EOM_",
-                                       "@A___=terzo@example.com", "@OGGE=Due", "@CORP=Testo due", "@EOM_"},
-                                      registro:="""" & Path.Combine(stubs, "thunderbird.exe") & """ -osint -compose ""%1""")
+        Dim uscita As String = Esegui(dueMessaggi, registro:="""" & Path.Combine(stubs, "thunderbird.exe") & """ -osint -compose ""%1""")
 
         Assert.Contains("thunderbird to='primo@example.com,secondo@example.com',cc='copia@example.com',subject='Uno',body='Testo uno",
                         uscita)
@@ -217,10 +215,7 @@ Public Class SendmailTests
     <InlineData("""C:\Program Files\Windows Mail\WinMail.exe"" /mailurl:%1")>
     <InlineData("""C:\Program Files\Windows Live\Mail\wlmail.exe"" /mailurl:%1")>
     Public Sub SimpleMapiPerExpressWindowsMailEWindowsLiveMail(ByVal registro As String)
-        Dim uscita As String = Esegui({"@A___=primo@example.com;secondo@example.com", "@CC__=copia@example.com", "@OGGE=Uno",
-                                       "@CORP=Testo uno", "@FILE=" & allegato, "@EOM_",
-                                       "@SHOW=SI", "@A___=terzo@example.com", "@OGGE=Due", "@CORP=Testo due", "@EOM_"},
-                                      registro:=registro)
+        Dim uscita As String = Esegui(dueMessaggi, registro:=registro)
 
         Assert.Contains("MAPI MAPI_TO: primo@example.com <SMTP:primo@example.com>" & vbLf &
                         "MAPI MAPI_TO: secondo@example.com <SMTP:secondo@example.com>" & vbLf &
