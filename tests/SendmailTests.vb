@@ -13,6 +13,7 @@ Public Class SendmailTests
     Private ReadOnly stubs As String = Path.GetFullPath(Path.Combine(cartellaProgramma, "..", "..", "..", "..", "stubs", "bin"))
     Private ReadOnly cartella As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Private ReadOnly allegato As String = Path.Combine(cartella, "allegato.txt")
+    Private ReadOnly log As String = Now.Year.ToString() & Now.Month.ToString() & Now.Day.ToString() & "_ErroriSendmail.log"
     ' Two messages for a mail client; the second, after @SHOW=SI, is to be shown instead of sent.
     Private ReadOnly dueMessaggi As String() = {"@A___=primo@example.com;secondo@example.com", "@CC__=copia@example.com",
         "@OGGE=Uno", "@CORP=Testo uno", "@FILE=" & allegato, "@EOM_",
@@ -131,7 +132,6 @@ Public Class SendmailTests
         Dim uscita As String = Esegui({"@SMTX=127.0.0.1", "@FROM=", "@A___=primo@example.com", "@OGGE=Senza mittente", "@EOM_"},
                                       "", traccia:="--trace=M:Sendmail.Dialog:set_Errore", attesa:="LEAVE: Sendmail.Dialog:set_Errore")
 
-        Dim log As String = Now.Year.ToString() & Now.Month.ToString() & Now.Day.ToString() & "_ErroriSendmail.log"
         Assert.Contains("Consultare il file " & log, uscita)
         Dim contenuto As String = File.ReadAllText(Path.Combine(cartella, log))
         Assert.Contains("Errore: ", contenuto)
@@ -159,7 +159,7 @@ Public Class SendmailTests
 
         Dim ricevuto As String = Messaggio("Errore nell'invio mail da sendmail")
         Assert.Contains("To: log@example.com", ricevuto)
-        Assert.Contains("filename=" & Now.Year & Now.Month & Now.Day & "_ErroriSendmail.log", ricevuto)
+        Assert.Contains("filename=" & log, ricevuto)
     End Sub
 
     <Fact>
