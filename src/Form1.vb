@@ -130,10 +130,10 @@ Partial Public Class Form1
             If Not String.IsNullOrEmpty(comando.Trim()) Then
 
                 ' The tag is the first five characters, upper-cased, so tags are
-                ' case-insensitive. Every non-empty line must therefore have at least five
-                ' characters. Most tags read their value from index 6, skipping one separator
-                ' character: "@OGGE=Hello" gives "Hello".
-                Dim tagComando As String = comando.Substring(0, 5).ToUpper()
+                ' case-insensitive. A shorter line is padded, so it matches no tag. Most tags
+                ' read their value from index 6, skipping one separator character:
+                ' "@OGGE=Hello" gives "Hello".
+                Dim tagComando As String = comando.PadRight(5).Substring(0, 5).ToUpper()
 
                 Select Case tagComando
                     Case "@PSW_"
@@ -401,6 +401,7 @@ Partial Public Class Form1
                             End If
                             ' The order is fixed. getObjMail passes param(0) to param(3)
                             ' positionally as from, server, user and password.
+                            MailParam.Clear()
                             MailParam.Add(from)
                             MailParam.Add(smtp)
                             MailParam.Add(replyTo)
@@ -669,7 +670,7 @@ Partial Public Class Form1
             Do While Not ProxyFileStreamIn.EndOfStream
                 st = ProxyFileStreamIn.ReadLine().Trim()
                 If st <> "" Then
-                    If st.Substring(0, 5) = "@FILE" Then
+                    If st.PadRight(5).Substring(0, 5) = "@FILE" Then
                         Dim fileNotePoste As New StreamReader(st.Substring(6))
                         sb.AppendLine("@FILT=" & st.Substring(6))
                         While Not fileNotePoste.EndOfStream

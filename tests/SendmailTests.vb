@@ -112,7 +112,7 @@ Public Class SendmailTests
         Esegui({"@SMTX=127.0.0.1", "@FROM=mittente@example.com", "@A___=primo@example.com;secondo@example.com",
                 "@CC__=copia@example.com", "@OGGE=Primo messaggio", "@CORP=Prima riga", "@CORP=Seconda riga",
                 "@FILE=" & allegato, "@EOM_",
-                "@A___=terzo@example.com", "@OGGE=Secondo messaggio", "@CORP=Altro testo", "@EOM_"})
+                "@FROM=altro@example.com", "@A___=terzo@example.com", "@OGGE=Secondo messaggio", "@CORP=Altro testo", "@EOM_"})
 
         Dim primo As String = Messaggio("Primo messaggio")
         Assert.Contains("From: mittente@example.com", primo)
@@ -122,6 +122,7 @@ Public Class SendmailTests
         Assert.Contains("filename=allegato.txt", primo)
         Assert.Contains(Base64("contenuto allegato"), primo)
         Dim secondo As String = Messaggio("Secondo messaggio")
+        Assert.Contains("From: altro@example.com", secondo)
         Assert.Contains("To: terzo@example.com", secondo)
         Assert.Contains("Altro testo", secondo)
         Assert.DoesNotContain("Cc:", secondo)
@@ -183,11 +184,11 @@ Public Class SendmailTests
     <Fact>
     Public Sub AllegatoFiltratoTraFiltEFinf()
         Esegui({"@SMTX=127.0.0.1", "@FROM=mittente@example.com", "@A___=primo@example.com", "@OGGE=Filtro",
-                "@FILT=report.txt", "prima riga filtrata", "seconda riga filtrata", "@FINF", "@CORP=Corpo", "@EOM_"})
+                "@FILT=report.txt", "prima riga filtrata", "ok", "seconda riga filtrata", "@FINF", "@CORP=Corpo", "@EOM_"})
 
         Dim ricevuto As String = Messaggio("Filtro")
         Assert.Contains("filename=report.txt" & vbLf, ricevuto.Replace(vbCr, ""))
-        Assert.Contains(Base64("prima riga filtrata" & vbLf & "seconda riga filtrata" & vbLf), ricevuto)
+        Assert.Contains(Base64("prima riga filtrata" & vbLf & "ok" & vbLf & "seconda riga filtrata" & vbLf), ricevuto)
     End Sub
 
     <Fact>
@@ -242,12 +243,12 @@ Public Class SendmailTests
     Public Sub FileLocaleCopiatoNegliAppunti()
         Dim note As String = Path.Combine(cartella, "note.txt")
         File.WriteAllLines(note, {"prima nota", "seconda nota"})
-        Dim uscita As String = Esegui({"LOCALE 01", "@ABCD=valore", "", "@FILE=" & note, "@WXYZ"}, "",
+        Dim uscita As String = Esegui({"LOCALE 01", "@ABCD=valore", "", "ok", "@FILE=" & note, "@WXYZ"}, "",
                                       traccia:="--trace=M:System.Windows.Forms.Clipboard:SetText")
 
         Assert.Contains("[STRING:", uscita)
         Dim testo As String = uscita.Substring(uscita.IndexOf("[STRING:")).Replace(vbCr, "")
-        Assert.Matches("^\[STRING:[^:]*:LOCALE 01\n@AVES=SENDMA\n@VERSIONE=\d+\.\d+\.\d+\n@ABCD=valore\n@FILT=" &
+        Assert.Matches("^\[STRING:[^:]*:LOCALE 01\n@AVES=SENDMA\n@VERSIONE=\d+\.\d+\.\d+\n@ABCD=valore\nok\n@FILT=" &
                        Text.RegularExpressions.Regex.Escape(note) & "\nprima nota\nseconda nota\n@FINF\n@WXYZ\n\]\)", testo)
     End Sub
 
