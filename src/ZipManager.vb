@@ -120,6 +120,9 @@ Public Class ZipManager
 
         Try
             Dim myzip As ZipOutputStream = New ZipOutputStream(File.Create(pathZipFile))
+            If password <> "" Then
+                myzip.Password = password
+            End If
 
             myzip.SetLevel(5)
             Dim buffer() As Byte = New Byte(4096) {}

@@ -268,6 +268,11 @@ Public Class SendmailTests
             Assert.Equal(2, ZipManager.Unzip(zip, destinazione & "\"))
             Assert.Equal("contenuto allegato", File.ReadAllText(Path.Combine(destinazione, "allegato.txt")))
             Assert.Equal("altro contenuto", File.ReadAllText(Path.Combine(destinazione, "secondo.txt")))
+            Dim cifrato As String = Path.Combine(cartella, "cifrato.zip")
+            Assert.True(ZipManager.ZipFiles(allegati, cifrato, "segreta"))
+            Using archivio As New ICSharpCode.SharpZipLib.Zip.ZipFile(cifrato)
+                Assert.True(archivio(0).IsCrypted)
+            End Using
         Finally
             File.Delete(zip)
         End Try
