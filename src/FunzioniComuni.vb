@@ -19,7 +19,7 @@ Public Class FunzioniComuni
     ''' </summary>
     Private Function EmailAddressCheck(ByVal emailAddress As String) As Boolean
 
-        Dim pattern As String = "^([a-z0-9_-])+([.a-z0-9_-])*@([a-z0-9-])+(.[a-z0-9-]+)*.([a-z]{2,6})$"
+        Dim pattern As String = "^([a-z0-9_-])+([.a-z0-9_-])*@([a-z0-9-])+(\.[a-z0-9-]+)*\.([a-z]{2,6})$"
         Dim emailAddressMatch As Match = Regex.Match(emailAddress.ToLower(), pattern)
         If emailAddressMatch.Success Then
             EmailAddressCheck = True
@@ -126,6 +126,7 @@ Public Class FunzioniComuni
 
             Dim targetKey As RegistryKey = Registry.ClassesRoot.OpenSubKey("mailto\shell\open\command")
             Dim client As String = targetKey.GetValue("").ToString
+            targetKey.Close()
             valore = client
             ' ToUpper makes matching case-insensitive, and the first match wins.
             If client.ToUpper().Contains("OUTLOOK.EXE") Then
