@@ -74,7 +74,7 @@ Partial Public Class Form1
         Dim codiceAzienda As String = ""
         Dim inizioTesto As Boolean = False
         Dim flagInvioPassword As String = "invio_password"
-        Dim andata As String = ""
+        Dim passwordSmtp As String = ""
         Dim statoEmail As Boolean = False
         ' When the first line of the file contains "LOCALE", TerminalWork copies the rewritten
         ' file to the clipboard and ends the process, so nothing below runs. Otherwise it
@@ -99,7 +99,7 @@ Partial Public Class Form1
         Dim from As String = ""
         Dim cc_smtp As String = ""
         Dim send As String = ""
-        Dim replyTo As String = ""
+        Dim utenteSmtp As String = ""
 
         Dim invioSMTP As Boolean = False
         Dim allegati As New List(Of String)
@@ -366,15 +366,15 @@ Partial Public Class Form1
                     Case "@USRX"
                         ' The user is taken only after @SMTX. Otherwise it is cleared.
                         If invioSMTP Then
-                            replyTo = comando.Substring(6).Trim()
+                            utenteSmtp = comando.Substring(6).Trim()
                         Else
-                            replyTo = ""
+                            utenteSmtp = ""
                         End If
                     Case "@PSWX"
                         If invioSMTP Then
-                            andata = comando.Substring(6).Trim()
+                            passwordSmtp = comando.Substring(6).Trim()
                         Else
-                            andata = ""
+                            passwordSmtp = ""
                         End If
                     Case "@FROM"
                         If invioSMTP Then
@@ -404,8 +404,8 @@ Partial Public Class Form1
                             MailParam.Clear()
                             MailParam.Add(from)
                             MailParam.Add(smtp)
-                            MailParam.Add(replyTo)
-                            MailParam.Add(andata)
+                            MailParam.Add(utenteSmtp)
+                            MailParam.Add(passwordSmtp)
                             'see sendmail SMTP non deve gestire parole chiave
                             mostraMail = False
                         Else
@@ -429,7 +429,7 @@ Partial Public Class Form1
                         If MailClientTipo = FunzioniComuni.FunzioniComuni.MailClientType.SMTP Then
                             infoInvio(1) = "From: " & from
                             infoInvio(2) = "Server Smtp: " & smtp
-                            infoInvio(3) = "User: " & replyTo
+                            infoInvio(3) = "User: " & utenteSmtp
                             ' The password is masked so it never reaches the log file.
                             infoInvio(4) = "Password: ********"
                         End If
@@ -471,8 +471,8 @@ Partial Public Class Form1
                         'Ripulisce i dati della mail
                         MailTo = ""
                         ' Only recipients, subject, body, template and attachments are reset
-                        ' per message. send, smtp, from, cc_smtp, replyTo and andata carry over
-                        ' to the next @EOM_.
+                        ' per message. send, smtp, from, cc_smtp, utenteSmtp and passwordSmtp
+                        ' carry over to the next @EOM_.
                         Mailcc = ""
                         Mailoggetto = ""
                         MailTesto = ""
