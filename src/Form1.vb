@@ -11,7 +11,6 @@ Partial Public Class Form1
 
 #Region "Dichiarazioni"
 
-    Private res As Boolean = False
     Private mail As SendMail.APostino
     Private flagDebug As Boolean = False
     Private nomeFile As String = String.Empty
@@ -71,7 +70,6 @@ Partial Public Class Form1
         Dim varSendmailIniPres As Boolean = False
 
         Dim regKey As String = ""
-        Dim codiceAzienda As String = ""
         Dim inizioTesto As Boolean = False
         Dim flagInvioPassword As String = "invio_password"
         Dim passwordSmtp As String = ""
@@ -653,10 +651,9 @@ Partial Public Class Form1
 
     Private Sub TerminalWork(ByVal nomeFile As String)
 
-        Dim ProxyFileStreamIn = New StreamReader(nomeFile)
-        Dim buffer As String = ""
+        Dim fileStreamIn = New StreamReader(nomeFile)
         Dim sb As New StringBuilder()
-        Dim st As String = ProxyFileStreamIn.ReadLine()
+        Dim st As String = fileStreamIn.ReadLine()
         ' Only a file whose first line contains "LOCALE" is rewritten. Any other file is left
         ' to Form1_Load.
         If st.Contains("LOCALE") Then
@@ -667,8 +664,8 @@ Partial Public Class Form1
             sb.AppendLine("@VERSIONE=" & My.Application.Info.Version.Major.ToString() & "." & _
                           My.Application.Info.Version.Minor.ToString() & "." & _
                           My.Application.Info.Version.Revision.ToString())
-            Do While Not ProxyFileStreamIn.EndOfStream
-                st = ProxyFileStreamIn.ReadLine().Trim()
+            Do While Not fileStreamIn.EndOfStream
+                st = fileStreamIn.ReadLine().Trim()
                 If st <> "" Then
                     If st.PadRight(5).Substring(0, 5) = "@FILE" Then
                         Dim fileNotePoste As New StreamReader(st.Substring(6))
@@ -684,10 +681,10 @@ Partial Public Class Form1
                 End If
             Loop
         Else
-            ProxyFileStreamIn.Dispose()
+            fileStreamIn.Dispose()
             Exit Sub
         End If
-        ProxyFileStreamIn.Dispose()
+        fileStreamIn.Dispose()
 
         'NECESSARIO PER CLIPBOARD!!! 
         System.Windows.Forms.Application.DoEvents()
