@@ -118,7 +118,7 @@ Partial Public Class Form1
 
         ' Lines are split on the carriage return only. The line feed that follows stays at the
         ' start of the next piece, and the Trim below removes it.
-        Dim comandi() As String = contenutoFile.Split(CChar(vbCrLf))
+        Dim comandi() As String = contenutoFile.Split(ControlChars.Cr)
 
         For Each comando As String In comandi
 

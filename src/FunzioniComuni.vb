@@ -78,14 +78,14 @@ Public Class FunzioniComuni
             If Not IO.File.Exists(file) Then
                 Return New List(Of String)
             End If
-            dimensione = CInt(dimensione + infoFile.Length)
+            dimensione = dimensione + infoFile.Length
         Next
 
         If (dimensione >= dimensioneMax) Then
             Randomize()
             ' Randomize seeds Rnd from the system timer, so the name varies from run to run within
             ' 0 to 10,000,000.
-            Dim x As Integer = 1E+07! * Rnd()
+            Dim x As Integer = 10000000 * Rnd()
             Dim filezip As String = "Allegati_" & x.ToString & ".zip"
             ' Goes into the temp folder beside the application folder. This method does not create
             ' that folder.
