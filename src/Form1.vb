@@ -3,7 +3,7 @@
 Imports System.Threading
 Imports System.IO
 Imports System.Text
-Imports FunzioniComuni
+Imports Sendmail.FunzioniComuni
 
 #End Region
 
