@@ -11,7 +11,7 @@ Partial Public Class Form1
 
 #Region "Dichiarazioni"
 
-    Private mail As SendMail.APostino
+    Private mail As Sendmail.APostino
     Private flagDebug As Boolean = False
     Private nomeFile As String = String.Empty
     Private FileSendmailIni As String = String.Empty
@@ -582,7 +582,7 @@ Partial Public Class Form1
     Private Function getObjMail(ByVal tipo As FunzioniComuni.FunzioniComuni.MailClientType,
                                 ByVal msgMostra As Boolean,
                                 ByVal param As List(Of String),
-                                Optional ByVal regKey As String = "") As SendMail.APostino
+                                Optional ByVal regKey As String = "") As Sendmail.APostino
 
         ' Sets the field mail as well as returning it. In the MsOutlook and None
         ' cases the process ends instead.
@@ -592,7 +592,7 @@ Partial Public Class Form1
 
                 Dim esito As Boolean
 
-                mail = New SendMail.OutlookSend(msgMostra, esito)
+                mail = New Sendmail.OutlookSend(msgMostra, esito)
 
                 'Gestione errori: Outlook non disponibile
                 If Not esito Then
@@ -615,7 +615,7 @@ Partial Public Class Form1
                 pathThunderbird = regKey.Substring(0, posizione)
                 Dim errore As String = String.Empty
 
-                mail = New SendMail.ThunderbirdSend(pathThunderbird.Replace("""", ""), errore)
+                mail = New Sendmail.ThunderbirdSend(pathThunderbird.Replace("""", ""), errore)
 
                 ' The error is only shown. The object created above is still returned.
                 If errore <> "" Then
@@ -627,12 +627,12 @@ Partial Public Class Form1
 
                 Dim esito As Boolean
 
-                mail = New SendMail.Express(msgMostra, esito)
+                mail = New Sendmail.Express(msgMostra, esito)
                 ' Express is the only client that also receives the command file name.
                 mail.nomeFile = nomeFile
             Case FunzioniComuni.FunzioniComuni.MailClientType.SMTP
 
-                mail = New SendMail.InvioSMTP(param(0), param(1), param(2), param(3))
+                mail = New Sendmail.InvioSMTP(param(0), param(1), param(2), param(3))
 
             Case FunzioniComuni.FunzioniComuni.MailClientType.None
                 MessageBox.Show("Non è stato individuato il client di posta predefinito." & vbCrLf & vbCrLf & _
